@@ -450,7 +450,7 @@ Public Class MyDataPager
         writer.WriteLine("a.pagerLink_{0} {{ color:{1}; text-decoration:none; font-size:{3}; }}", Me.ClientID, m_pageLinkForeColor, m_pageLinkBackColor, m_fontSize)
         writer.WriteLine("a.pagerLink_{0} span {{ background-color:{1}; }}", Me.ClientID, m_pageLinkBackColor)
         writer.WriteLine("a.pagerLink_{0}:hover {{ color:{1}; " & hoverStyle & "}}", Me.ClientID, m_pageLinkHoverForeColor, m_pageLinkHoverBackColor)
-        writer.WriteLine("a.pagerLink_{0}:hover span {{ background-color:{1}; }}", Me.ClientID, m_pageLinkSelectedBackColor)
+        writer.WriteLine("a.pagerLink_{0}:hover span {{ background-color:{1}; }}", Me.ClientID, m_pageLinkHoverBackColor)
         writer.WriteLine("a.pagerLinkSel_{0} {{ color:{1}; text-decoration:none; font-weight:bold; font-size:{3}; }}", Me.ClientID, m_pageLinkSelectedForeColor, m_pageLinkSelectedBackColor, m_fontSize)
         writer.WriteLine("a.pagerLinkSel_{0} span {{ background-color:{1}; }}", Me.ClientID, m_pageLinkSelectedBackColor)
         writer.WriteLine("span.pagerPageNo_{0} {{ height:1; cursor:hand; padding:{1}px; margin-left:2px; margin-right:2px; border:{2}px solid {3}; font-size:{4}; }}", Me.ClientID, m_pageNumberBoxPadding, m_pageNumberBoxBorderWidth, m_pageNumberBoxBorderColor, m_fontSize)
@@ -676,6 +676,7 @@ Public Class MyDataPager
         o.PageNumberBoxBorderColor = m_pageNumberBoxBorderColor
         o.EllipsisText = m_ellipsisText
         o.DisabledNextPrevStyle = m_disabledNextPrevStyle
+        o.ClientPageChanged = m_clientPageChanged
         o.tooltips = tooltips
         Return o
     End Function
