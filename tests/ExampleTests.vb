@@ -1,9 +1,3 @@
-Imports System.Diagnostics
-Imports System.Net
-Imports System.Text.RegularExpressions
-Imports OpenQA.Selenium
-Imports OpenQA.Selenium.Chrome
-
 ''' <summary>
 ''' Starts the example with its own command (example/run) and stops it afterwards; the browser
 ''' tests share one headless Chromium.
@@ -21,7 +15,7 @@ Public Class ServedExample
             dir = Path.GetDirectoryName(dir)
         Loop
         run = Path.Combine(dir, "example", "run")
-        Url = Bash(run).Trim()
+        Url = Bash("""" & run & """").Trim()
     End Sub
 
     Private Shared Function Bash(ByVal args As String) As String
@@ -47,7 +41,7 @@ Public Class ServedExample
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If m_browser IsNot Nothing Then m_browser.Quit()
-        Bash(run & " stop")
+        Bash("""" & run & """ stop")
     End Sub
 End Class
 

@@ -1,6 +1,3 @@
-Imports System.Text.RegularExpressions
-Imports Pager = MyDataPager.MyDataPager
-
 ''' <summary>
 ''' The server-side jobs, each through a page served in ASP.NET hosting. The Shared functions that
 ''' build and serve the pages run in the hosting domain; the tests check what they return.
