@@ -13,7 +13,7 @@ Public Class MyDataPager
     Implements ICloneable
     Implements IPostBackDataHandler
 
-    <Category("Appearance"), Description("Number of page numbers to display in the list"), DefaultValue(9)> _
+    <Category("Appearance"), Description("Number of page numbers to display in the list"), DefaultValue(10)> _
     Property Display() As Integer
         Get
             Return m_display
@@ -545,7 +545,7 @@ Public Class MyDataPager
             End If
         End If
 
-        writer.WriteLine("</div></td>")
+        writer.WriteLine("</td>")
 
         If m_outputNextPrevLinks Then
             writer.Write("<td nowrap align=right><nobr>")
@@ -572,7 +572,7 @@ Public Class MyDataPager
             writer.WriteLine("</nobr></td>")
         End If
 
-        Dim jscut As String = "if(event.keyCode >= 48 && event.keyCode <= 57){return true;}else{event.keyCode = 0; false;}"
+        Dim jscut As String = "if(event.keyCode >= 48 && event.keyCode <= 57){return true;}else{event.keyCode = 0; return false;}"
         writer.Write("<td nowrap align=right><nobr>&nbsp;&nbsp;│&nbsp;&nbsp;</nobr></td>")
         writer.Write("<td nowrap align=right><nobr>")
         ' Go-to box. The keypress filter lets through only key codes 48..57 (digits).
@@ -603,19 +603,20 @@ Public Class MyDataPager
     End Sub
 
     ''' <summary>
-    ''' Restores the page from ViewState, then overrides it with a non-empty posted value. It
-    ''' returns true only in that case, so PageChanged fires even when the posted page equals the
-    ''' current one. A non-numeric posted value makes Convert.ToInt32 throw.
+    ''' Restores the page from ViewState, then overrides it with a posted whole number. It returns
+    ''' true only in that case, so PageChanged fires even when the posted page equals the current
+    ''' one. An empty, non-numeric or too long posted value changes nothing.
     ''' </summary>
     Public Overridable Function LoadPostData(ByVal postDataKey As String, ByVal postCollection As System.Collections.Specialized.NameValueCollection) As Boolean Implements System.Web.UI.IPostBackDataHandler.LoadPostData
         If Me.ViewState(Me.ClientID & "_CurrentPage") IsNot Nothing Then
             m_currentPage = Convert.ToInt32(Me.ViewState(Me.ClientID & "_CurrentPage"))
 
         End If
-        Dim fireChangeEvent As Boolean = (postCollection(postDataKey) <> "")
+        Dim postedPage As Integer
+        Dim fireChangeEvent As Boolean = Integer.TryParse(postCollection(postDataKey), postedPage)
         If fireChangeEvent Then
             ' Goes through the setter, so the value is stored unclamped until the getter runs.
-            CurrentPage = Convert.ToInt32(postCollection(postDataKey))
+            CurrentPage = postedPage
         End If
         Return fireChangeEvent
     End Function

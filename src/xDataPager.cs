@@ -158,6 +158,9 @@ namespace MyDataPager
             LocateDataGrid();
             if (LinkedDataGrid == null)
                 return;
+            // A Source set before the pager was in the visual tree found no grid to link to.
+            if (MyView == null && Source != null)
+                SetDataLink(Source);
             LinkedDataGrid.MouseRightButtonDown += new MouseButtonEventHandler(dataGrid_MouseRightButtonDown);
             LinkedDataGrid.RowEditEnded += new EventHandler<DataGridRowEditEndedEventArgs>(LinkedDataGrid_RowEditEnded);
             SetupGridTools();
@@ -556,10 +559,12 @@ namespace MyDataPager
                 if (etype == "System.Windows.Controls.ComboBox")
                 {
                     var cellComboContent = MyCell.Content as ComboBox;
-                    Type t2 = cellComboContent.SelectedItem.GetType();
-                    PropertyInfo pi2 = t2.GetProperty(cellComboContent.DisplayMemberPath);
-                    DisplayValue = pi2.GetValue(cellComboContent.SelectedItem,null).ToString();
-                    ItemValue = cellComboContent.SelectedValue.ToString();
+                    // No selected item, no display member path or a null value leaves the value null.
+                    object selected = cellComboContent.SelectedItem;
+                    PropertyInfo pi2 = (selected == null || string.IsNullOrEmpty(cellComboContent.DisplayMemberPath)) ? null : selected.GetType().GetProperty(cellComboContent.DisplayMemberPath);
+                    object shown = (pi2 == null) ? selected : pi2.GetValue(selected, null);
+                    DisplayValue = (shown == null) ? null : shown.ToString();
+                    ItemValue = (cellComboContent.SelectedValue == null) ? null : cellComboContent.SelectedValue.ToString();
                 }
                 else
                 {
@@ -611,7 +616,7 @@ namespace MyDataPager
             bool ValidItemValue = true;
             if (ItemValue == null) 
                 ValidItemValue = false;
-            if (ItemValue.Trim() == "")
+            else if (ItemValue.Trim() == "")
                 ValidItemValue = false;
             if (ValidItemValue)
             {
@@ -927,10 +932,10 @@ namespace MyDataPager
         }
         #endregion
         #region Helper Expression Methods
-        //..............  Convert Expression To string
+        //..............  Convert Expression To string; a null value gives ""
         public static MethodCallExpression ToString(Expression prop)
         {
-            return Expression.Call(prop, typeof(object).GetMethod("ToString", Type.EmptyTypes));
+            return Expression.Call(typeof(Convert).GetMethod("ToString", new Type[] { typeof(object) }), Expression.Convert(prop, typeof(object)));
         }
         // .............. Convert Expression (in string from) to lower
         public static MethodCallExpression ToLower(MethodCallExpression stringProp)

@@ -110,16 +110,17 @@ Public Class PagerTests
         Assert.Equal("10:91-100 1:1-10", Hosted(NameOf(PostPagesOutOfRange)))
     End Sub
 
-    Public Shared Function PostPage3ThenNothing() As String
-        Return PostTo(AddressOf Pages95, "3", "")
+    Public Shared Function PostPage3ThenNoNumber() As String()
+        Return {PostTo(AddressOf Pages95, "3", ""), PostTo(AddressOf Pages95, "3", "abc"), PostTo(AddressOf Pages95, "3", "99999999999")}
     End Function
 
     <Fact>
-    Public Sub AnEmptyPostedValueChangesNothing()
-        Dim result As String = Hosted(NameOf(PostPage3ThenNothing))
-        Assert.StartsWith("none|", result)
-        ' The current page came back from view state.
-        Assert.Contains("class=pagerLinkSel_pager1 title=""""><span class=pagerPageNo_pager1>3</span>", result)
+    Public Sub AnEmptyNonNumericOrTooLongPostedValueChangesNothing()
+        For Each result As String In CType(AspNetHost.Run(GetType(PagerTests), NameOf(PostPage3ThenNoNumber)), String())
+            Assert.StartsWith("none|", result)
+            ' The current page came back from view state.
+            Assert.Contains("class=pagerLinkSel_pager1 title=""""><span class=pagerPageNo_pager1>3</span>", result)
+        Next
     End Sub
 
     Public Shared Function PostToAPagerSetOnlyOnce() As String
