@@ -121,7 +121,7 @@ Public Class MyDataPager
             m_navigateNextText = Value
         End Set
     End Property
-    <Category("Appearance"), Description("Number of pages available in the data source"), System.ComponentModel.DefaultValue("")> _
+    <Category("Appearance"), Description("Number of pages available in the data source"), DefaultValue("")> _
     Property MainTableStyle() As String
         Get
             Return m_mainTableStyle
@@ -273,7 +273,6 @@ Public Class MyDataPager
     Private m_pageSize As Integer = 10
     Private m_DataQty As Integer = 0
     Private m_currentPage As Integer = 1
-    Private outputFirstLastLinks As Boolean = True
     Private m_outputNextPrevLinks As Boolean = True
     Private m_fontSize As String = "9pt"
     Private m_enablePager As Boolean = True
@@ -379,7 +378,7 @@ Public Class MyDataPager
             ReDim pager(Display - 1)
 
             '// Put the current page right in the center
-            iStart = CInt(Math.Truncate(Math.Ceiling(Display / 2))) - 1
+            iStart = CInt(Math.Ceiling(Display / 2)) - 1
             ' Reads the field, not the CurrentPage getter, so the getter's 1..PageCount clamp is
             ' not applied to this value.
             pager(iStart) = m_currentPage
@@ -418,19 +417,19 @@ Public Class MyDataPager
             Next
         End If
 
-        Dim tt2 As New System.Text.StringBuilder
+        Dim tooltipItems As New System.Text.StringBuilder
         If tooltips IsNot Nothing Then
             For Each tt As String In tooltips
-                tt2.AppendFormat("""{0}"",", Page.Server.HtmlEncode(tt))
+                tooltipItems.AppendFormat("""{0}"",", Page.Server.HtmlEncode(tt))
             Next
-            If tt2.Length > 0 Then
-                tt2.Remove(tt2.Length - 1, 1)
+            If tooltipItems.Length > 0 Then
+                tooltipItems.Remove(tooltipItems.Length - 1, 1)
             End If
         End If
         ' Per-instance client globals, prefixed with ClientID so several pagers can share one
         ' page. The tooltips are HTML-encoded, quoted and comma-joined, and the trailing comma is
         ' removed.
-        writer.WriteLine("<script>var {0}$pagerPageCount = {1}; var {0}$tooltipsArr = [{2}]; var {0}$callJS = '{3}'</script>", Me.ClientID, PageCount, tt2, m_clientPageChanged)
+        writer.WriteLine("<script>var {0}$pagerPageCount = {1}; var {0}$tooltipsArr = [{2}]; var {0}$callJS = '{3}'</script>", Me.ClientID, PageCount, tooltipItems, m_clientPageChanged)
 
         ' Stays "MSIE" when reading the request throws, so the IE hover rule is used when no
         ' request is available.
@@ -572,19 +571,19 @@ Public Class MyDataPager
             writer.WriteLine("</nobr></td>")
         End If
 
-        Dim jscut As String = "if(event.keyCode >= 48 && event.keyCode <= 57){return true;}else{event.keyCode = 0; return false;}"
+        Dim keyFilterScript As String = "if(event.keyCode >= 48 && event.keyCode <= 57){return true;}else{event.keyCode = 0; return false;}"
         writer.Write("<td nowrap align=right><nobr>&nbsp;&nbsp;│&nbsp;&nbsp;</nobr></td>")
         writer.Write("<td nowrap align=right><nobr>")
         ' Go-to box. The keypress filter lets through only key codes 48..57 (digits).
-        writer.WriteLine("<input type=" & Convert.ToChar(34) & "text" & Convert.ToChar(34) & " name=" & Convert.ToChar(34) & "txt_" + UniqueID + "_MovePageNo" & Convert.ToChar(34) & " id=" & Convert.ToChar(34) & "txt_" + ClientID + "_MovePageNo" & Convert.ToChar(34) & " style=" & Convert.ToChar(34) & "width:30px" & Convert.ToChar(34) & " onkeypress=" & Convert.ToChar(34) & jscut & Convert.ToChar(34) & ">")
+        writer.WriteLine("<input type=" & ControlChars.Quote & "text" & ControlChars.Quote & " name=" & ControlChars.Quote & "txt_" + UniqueID + "_MovePageNo" & ControlChars.Quote & " id=" & ControlChars.Quote & "txt_" + ClientID + "_MovePageNo" & ControlChars.Quote & " style=" & ControlChars.Quote & "width:30px" & ControlChars.Quote & " onkeypress=" & ControlChars.Quote & keyFilterScript & ControlChars.Quote & ">")
         writer.WriteLine("</nobr></td>")
         writer.Write("<td nowrap align=right><nobr>")
         If m_enablePager Then
             ' The second argument is left unquoted, so the script reads the textbox value at click
             ' time, not when the page is rendered.
-            writer.Write("<a href=""javascript:MyDataPagerSelectPage('{0}', {1})"" class=pagerLink_{0} title=""{2}"">移至該頁</a> &nbsp;", Me.ClientID, "document.getElementById('" + "txt_" + ClientID + "_MovePageNo').value ", getTooltipText(m_currentPage - 2))
+            writer.Write("<a href=""javascript:MyDataPagerSelectPage('{0}', {1})"" class=pagerLink_{0} title=""{2}"">移至該頁</a> &nbsp;", Me.ClientID, "document.getElementById('txt_" + ClientID + "_MovePageNo').value ", getTooltipText(m_currentPage - 2))
         Else
-            writer.Write("<span class=pagerLink_{0} title=""{2}"">移至該頁</span> &nbsp;", Me.ClientID, "document.getElementById('" + "txt_" + ClientID + "_MovePageNo').value ", getTooltipText(m_currentPage - 2))
+            writer.Write("<span class=pagerLink_{0} title=""{2}"">移至該頁</span> &nbsp;", Me.ClientID, "document.getElementById('txt_" + ClientID + "_MovePageNo').value ", getTooltipText(m_currentPage - 2))
         End If
 
         writer.WriteLine("</nobr></td>")
@@ -592,14 +591,14 @@ Public Class MyDataPager
 
         ' DataQty with group separators, e.g. 12345 shows as "12,345" (the separator follows the
         ' current culture).
-        writer.Write("│<span style=""" & "font-size:8pt" & """>共&nbsp;" & Format(Val(m_DataQty & ""), "#,0") & "&nbsp;筆資料</span> &nbsp;")
+        writer.Write("│<span style=""font-size:8pt"">共&nbsp;" & Format(m_DataQty, "#,0") & "&nbsp;筆資料</span> &nbsp;")
         writer.WriteLine("</nobr></td>")
 
         writer.WriteLine("</tr></table>")
 
         ' Named with UniqueID, so a value posted in this field arrives in LoadPostData under
         ' postDataKey.
-        writer.WriteLine("<input type=" & Convert.ToChar(34) & "hidden" & Convert.ToChar(34) & " name=" & Convert.ToChar(34) & "{0}" & Convert.ToChar(34) & " id=" & Convert.ToChar(34) & "hdn{1}" & Convert.ToChar(34) & ">", UniqueID, ClientID)
+        writer.WriteLine("<input type=" & ControlChars.Quote & "hidden" & ControlChars.Quote & " name=" & ControlChars.Quote & "{0}" & ControlChars.Quote & " id=" & ControlChars.Quote & "hdn{1}" & ControlChars.Quote & ">", UniqueID, ClientID)
     End Sub
 
     ''' <summary>
