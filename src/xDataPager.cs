@@ -546,7 +546,7 @@ namespace MyDataPager
             var cellContent = MyCell.Content as TextBlock;
             if (cellContent != null)
             {
-                ItemValue = cellContent.Text.ToString();
+                ItemValue = cellContent.Text;
                 DisplayValue = ItemValue;
             }
             else
@@ -841,15 +841,15 @@ namespace MyDataPager
             #region Set Details needed to site bound column -- based on ItemField
             _boundColumnPropertyAccessor = null;
             // I create an input parameter for the function 
-            ParameterExpression xx = Expression.Parameter(typeof(object), "x");
+            ParameterExpression accessorParam = Expression.Parameter(typeof(object), "x");
             // In lambda parameters are implicitly convertible 
             // so if you convert x to Customer, 
             // Link will dynamically returns the function to access the properties of the Customer. 
-            Expression expr = Expression.Convert(xx, this.EntityDataName);
+            Expression expr = Expression.Convert(accessorParam, this.EntityDataName);
             // Last we complete the Linq expression specifying the Property we want to access 
             expr = Expression.Property(expr, this.EntityDataName, this.ItemField);
             Expression objectMemberExpression = Expression.Convert(expr, typeof(object));
-            this._boundColumnPropertyAccessor = Expression.Lambda<Func<object, object>>(objectMemberExpression, xx).Compile();
+            this._boundColumnPropertyAccessor = Expression.Lambda<Func<object, object>>(objectMemberExpression, accessorParam).Compile();
             #endregion
             string TempVal = ReducedItemValue();
             switch (MyType)
@@ -878,7 +878,7 @@ namespace MyDataPager
                     con = notEqualsFilter(prop1, ItemValue, objParam);
                     break;
                 case FilterType.Contains:
-                    con = ConatinsFilter(prop1, ContainStr, objParam);
+                    con = ContainsFilter(prop1, ContainStr, objParam);
                     break;
                 default:
                     return;
@@ -903,7 +903,7 @@ namespace MyDataPager
         }
         #region Filter Predicates based on String or Int or TempEnum Types -- I USE STRING EVEN IF IT IS A DIFF DATA TYPE
         #region Filter CONTAINS predicate -- casting it to a string
-        public static Predicate<object> ConatinsFilter(MemberExpression prop, string filterValue, ParameterExpression objParam)
+        public static Predicate<object> ContainsFilter(MemberExpression prop, string filterValue, ParameterExpression objParam)
         {
             ConstantExpression filterValueExpr = Expression.Constant(filterValue);
             MethodCallExpression co = Expression.Call(
@@ -951,7 +951,7 @@ namespace MyDataPager
             foreach (var item in MyView.GroupDescriptions)
             {
                 PropertyGroupDescription MyPGroup = (PropertyGroupDescription)item;
-                if (((object)MyPGroup.PropertyName).ToString().Equals(ItemField))
+                if (MyPGroup.PropertyName.Equals(ItemField))
                     return;
             }
             PropertyGroupDescription MyGP = new PropertyGroupDescription(ItemField);
@@ -972,7 +972,7 @@ namespace MyDataPager
                     foreach (var gb in MyView.GroupDescriptions)
                     {
                         PropertyGroupDescription MyPGroup = (PropertyGroupDescription)gb;
-                        if (((object)MyPGroup.PropertyName).ToString().Equals(item.GroupFieldName))
+                        if (MyPGroup.PropertyName.Equals(item.GroupFieldName))
                         {
                             MyView.GroupDescriptions.Remove(gb);
                             break;
@@ -1151,7 +1151,7 @@ namespace MyDataPager
             {
                 try
                 {
-                    valPageSize = int.Parse(TheSettingPS.ToString());
+                    valPageSize = int.Parse(TheSettingPS);
                     if (MyView.PageSize != valPageSize)
                         MyView.PageSize = valPageSize;
                 }
@@ -1191,11 +1191,11 @@ namespace MyDataPager
             AddList();
             SolidColorBrush cc = (SolidColorBrush)LinkedDataGrid.RowBackground;
             string valhexc = cc.Color.ToString();
-            foreach (StackPanel hob in ComboBoxColor.Items)
+            foreach (StackPanel colorPanel in ComboBoxColor.Items)
             {
-                if (((object)hob.Tag).Equals(valhexc))
+                if (colorPanel.Tag.Equals(valhexc))
                 {
-                    ComboBoxColor.SelectedItem = hob;
+                    ComboBoxColor.SelectedItem = colorPanel;
                     break;
                 }
             }
@@ -1364,7 +1364,7 @@ namespace MyDataPager
         {
             foreach (ComboBoxItem GLitem in MyCombo.Items)
             {
-                if (((object)GLitem.Tag).ToString().Equals(ItemTag))
+                if (GLitem.Tag.ToString().Equals(ItemTag))
                 {
                     MyCombo.SelectedItem = GLitem;
                     break;
@@ -1606,7 +1606,7 @@ namespace MyDataPager
         {
             foreach (TextBlock item in GridToolsOptions.Items) 
               {
-                if (((object)item.Tag).ToString().Equals(MyTag))
+                if (item.Tag.ToString().Equals(MyTag))
                 {
                     item.Text =NewContent;
                     break;
@@ -1617,7 +1617,7 @@ namespace MyDataPager
         {
               foreach (ComboBoxItem item in MyCombo.Items)
             {
-                if (((object)item.Tag).ToString().Equals(MyTag))
+                if (item.Tag.ToString().Equals(MyTag))
                 {
                     item.Content =NewContent;
                     break;
